@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="MobileWebService.asmx.vb" Class="WSmobile.MobileWebService" %>
