@@ -1049,9 +1049,9 @@ Public Class MobileWebService
             Retorno.codigoErro = Sessao.nError
         Else
 
-            ' Only the listed keys are sent. The patient and admission arguments are not added to
-            ' this list.
             InstrucoesSql.Add(New Parametros("operacao", "ctl_add_pde"))
+            InstrucoesSql.Add(New Parametros("pac_reg", nPaciente))
+            InstrucoesSql.Add(New Parametros("nInternacao", nInternacao))
             InstrucoesSql.Add(New Parametros("nNanCod", codNanda))
             InstrucoesSql.Add(New Parametros("sObsPde", obs))
             InstrucoesSql.Add(New Parametros("sStatus", status))
