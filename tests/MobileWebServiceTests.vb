@@ -39,9 +39,9 @@ Public Class MobileWebServiceTests
         Dim adulterado = Entrar().ToCharArray()
         adulterado(2) = If(adulterado(2) = "A"c, "B"c, "A"c)
         For Each token In {"token-invalido", New String(adulterado)}
-            Dim r = Json(Servico.ListarPacientesInternados(token, "UTI"))
-            Assert.True(r("erro"))
-            Assert.Empty(Itens(Servico.ListarPacientesInternados(token, "UTI")))
+            Dim texto = Servico.ListarPacientesInternados(token, "UTI")
+            Assert.True(Json(texto)("erro"))
+            Assert.Empty(Itens(texto))
         Next
     End Sub
 
