@@ -185,9 +185,9 @@ Public Class MobileWebService
         If Retorno.mensagem = "1" Then
             Dim campos() As String = Split(construtor.Get("retorno"), "|")
             Dim cImg() As Byte
-            ' Field 10 is a file name under a fixed local folder. ReadAllBytes throws when the
-            ' file is absent, and the method then ends with an exception instead of a JSON answer.
-            cImg = IO.File.ReadAllBytes("C:\Smart\Temp\" & campos(10))
+            ' Field 10 is a file name under a fixed local folder. When it is empty or the file is
+            ' absent, the patient goes out without a picture.
+            If IO.File.Exists("C:\Smart\Temp\" & campos(10)) Then cImg = IO.File.ReadAllBytes("C:\Smart\Temp\" & campos(10))
             Retorno.ItemRetorno = New Paciente(0) {}
             ' The image goes out as raw bytes inside the JSON, so the response size grows with the
             ' picture. See the MaxJsonLength limit in PassarJson.

@@ -61,6 +61,8 @@ Public Class MobileWebServiceTests
         Assert.Equal("Maria das Graças Lima", p("Nome"))
         Assert.Equal({137, 80, 78, 71}, CType(p("Foto"), Object()).Take(4).Select(Function(b) CInt(b)))
         Assert.Empty(Itens(Servico.DetalhesPaciente(s, 9999)))
+        ' paciente sem foto: os dados vêm sem ela
+        Assert.Null(Itens(Servico.DetalhesPaciente(s, 1003))(0)("Foto"))
         Assert.Equal("I21.0", Itens(Servico.DiagnosticoPaciente(s, 1001))(0)("Cid"))
         ' "@" e valor vazio ficam de fora
         Dim a As Dictionary(Of String, Object) = Itens(Servico.SelecionarAnamnese(s, 1001))(0)

@@ -84,8 +84,8 @@ Public Class ucom_invoke_function
             Case "pac_detalhes"
                 aPac = Paciente()
                 If aPac IsNot Nothing Then
-                    Dim sArquivo = "paciente_" & aPac(0) & ".png"
-                    IO.File.WriteAllBytes("C:\Smart\Temp\" & sArquivo, Foto)
+                    Dim sArquivo = aPac(12)
+                    If sArquivo <> "" Then IO.File.WriteAllBytes("C:\Smart\Temp\" & sArquivo, Foto)
                     Saida("mensagem") = "1"
                     Saida("retorno") = String.Join("|", aPac.Take(10).Concat({sArquivo, aPac(10)}))
                 End If
