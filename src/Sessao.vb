@@ -207,7 +207,7 @@ Public Class Sessao
             Dim aIV(oRijndael.BlockSize \ 8 - 1) As Byte
             Array.Copy(aByteCrypted, aIV, aIV.Length)
             oRijndael.IV = aIV
-            oRijndael.Key = Encoding.UTF8.GetBytes("KEYPLACEHOLDER16")
+            oRijndael.Key = Encoding.UTF8.GetBytes(System.Configuration.ConfigurationManager.AppSettings("chaveSessao"))
             oDecryptor = oRijndael.CreateDecryptor()
             oDecryptStream = New MemoryStream(aByteCrypted, aIV.Length, aByteCrypted.Length - aIV.Length)
             Dim oCryptoStream As New CryptoStream(oDecryptStream, oDecryptor, CryptoStreamMode.Read)
@@ -248,7 +248,7 @@ Public Class Sessao
         oRijndael = New System.Security.Cryptography.RijndaelManaged
         oEncryptStream = New MemoryStream()
         oRijndael.GenerateIV()
-        oRijndael.Key = Encoding.UTF8.GetBytes("KEYPLACEHOLDER16")
+        oRijndael.Key = Encoding.UTF8.GetBytes(System.Configuration.ConfigurationManager.AppSettings("chaveSessao"))
         oEncryptor = oRijndael.CreateEncryptor()
         oEncryptStream.Write(oRijndael.IV, 0, oRijndael.IV.Length)
 
