@@ -187,7 +187,8 @@ Public Class MobileWebService
             Dim cImg() As Byte
             ' Field 10 is a file name under a fixed local folder. When it is empty or the file is
             ' absent, the patient goes out without a picture.
-            If IO.File.Exists("C:\Smart\Temp\" & campos(10)) Then cImg = IO.File.ReadAllBytes("C:\Smart\Temp\" & campos(10))
+            Dim sFoto As String = "C:\Smart\Temp\" & campos(10)
+            If IO.File.Exists(sFoto) Then cImg = IO.File.ReadAllBytes(sFoto)
             Retorno.ItemRetorno = New Paciente(0) {}
             ' The image goes out as raw bytes inside the JSON, so the response size grows with the
             ' picture. See the MaxJsonLength limit in PassarJson.
