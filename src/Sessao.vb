@@ -38,7 +38,6 @@ Public Class Sessao
         '' variaveis
         Dim oReturn As Object
         Dim aParams As ArrayList
-        Dim oMD5Hash As MD5 = MD5.Create()
 
         '' iniciando variaveis
         aParams = New ArrayList()
@@ -238,7 +237,6 @@ Public Class Sessao
 
         ' variables
         Dim oRijndael As RijndaelManaged
-        Dim aByteCrypted() As Byte
         Dim aByteData() As Byte
         Dim sEncrypted As String
         Dim oEncryptor As RijndaelManagedTransform
