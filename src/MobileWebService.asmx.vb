@@ -1027,9 +1027,7 @@ Public Class MobileWebService
 
 
         End If
-        Dim Saida As String = PassarJson(Retorno)
-
-        Return Saida
+        Return PassarJson(Retorno)
 
     End Function
 
@@ -1074,9 +1072,7 @@ Public Class MobileWebService
 
 
         End If
-        Dim Saida As String = PassarJson(Retorno)
-
-        Return Saida
+        Return PassarJson(Retorno)
 
     End Function
 
@@ -1141,9 +1137,7 @@ Public Class MobileWebService
 
 
         End If
-        Dim Saida As String = PassarJson(Retorno)
-
-        Return Saida
+        Return PassarJson(Retorno)
 
     End Function
 
